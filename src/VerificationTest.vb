@@ -70,12 +70,12 @@ Public MustInherit Class VerificationTest
             End Using
 
             Me.Success = True
-            Me.Executed = True
 
         Catch ex As Exception
             Me.VerificationError = ex
             Me.Success = False
         End Try
+        Me.Executed = True
 
         Return Me.Success
 

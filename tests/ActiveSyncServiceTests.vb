@@ -96,6 +96,7 @@ Public Class ActiveSyncServiceTests
         Dim Test As New FolderSyncTest
         Dim Config As New TargetConfiguration(StartService(ActiveSyncFolder:=False), False, "alice", "secret")
         Assert.False(Test.Execute(Config))
+        Assert.True(Test.Executed)
         Assert.False(Test.CommunicationFailure)
         Assert.Contains("a folder called ActiveSync does not exist under your CONFIG folder", Test.VerificationErrorAnalysis)
 
