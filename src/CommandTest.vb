@@ -44,11 +44,10 @@ Public MustInherit Class CommandTest
         Request.ContentType = "text/xml"
 
         Dim RequestDocument As New XmlDocument
-        Dim RequestDocumentElement As XmlNode
         ' The root element is named after Command and exists before BuildRequestDocument runs, so
         ' overrides append to DocumentElement. FolderSync, for example, sends
         ' <FolderSync><SyncKey>0</SyncKey></FolderSync>.
-        RequestDocumentElement = RequestDocument.AppendChild(RequestDocument.CreateElement(Command))
+        RequestDocument.AppendChild(RequestDocument.CreateElement(Command))
         Me.BuildRequestDocument(RequestDocument)
 
         Dim RequestStream As New System.IO.StreamWriter(Request.GetRequestStream)

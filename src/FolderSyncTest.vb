@@ -44,7 +44,7 @@ Public Class FolderSyncTest
         Dim RequestSyncKey As System.Xml.XmlNode = RequestDocument.DocumentElement.AppendChild(RequestDocument.CreateElement("SyncKey"))
         ' A SyncKey of 0 requests the initial folder hierarchy, so the test needs no earlier sync
         ' state.
-        RequestSyncKey.InnerText = CStr(0)
+        RequestSyncKey.InnerText = "0"
     End Sub
 
     Public Overrides ReadOnly Property VerificationErrorAnalysis() As String
